@@ -233,7 +233,7 @@ Module Module_Blockly
         ' After a re-init the result of the ended run is still printed and decoded below.
         If result = "PROGRAM_END" Then
             ExecuteScriptFunction("initInterpreter()")
-            Await ExecuteScriptFunctionAsync("runInterpretersStepManual", {""})
+            Await ExecuteScriptFunctionAsync("runInterpreterStepManual", {""})
         End If
         If result <> "" Then
             AddTextToOutputBox(result)
