@@ -35,7 +35,7 @@ Namespace Global.Microsoft.Web.WebView2.WinForms
             Dim place = PointToScreen(Point.Empty)
             Browser = Process.Start("chromium", String.Join(" ", {
                 "--no-sandbox --test-type --disable-gpu --no-first-run --disable-background-networking --disable-component-update --disable-sync",
-                "--allow-file-access-from-files --remote-debugging-port=0",
+                "--allow-file-access-from-files --remote-debugging-port=0 --log-level=3",
                 """--user-data-dir=" & ProfileFolder & """",
                 "--window-position=" & place.X & "," & place.Y, "--window-size=" & Width & "," & Height,
                 """--app=" & SourceUri.AbsoluteUri & """"}))

@@ -1,0 +1,62 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' The program's own window, started once for all the tests on a UI thread of its own, as TalmeRa.exe
+''' starts it (the default instance of Form1), with the sample program file. Tests act on it through OnUi.
+''' </summary>
+Friend Module Program
+
+    Private ReadOnly Started As Lazy(Of Form1) = New Lazy(Of Form1)(AddressOf StartWindow)
+
+    Friend ReadOnly Property Window As Form1
+        Get
+            Return Started.Value
+        End Get
+    End Property
+
+    Private Function StartWindow() As Form1
+        Dim window As Form1 = Nothing
+        Dim loaded As New ManualResetEventSlim
+        Dim ui As New Thread(Sub()
+                                 window = TalmeRa.My.MyProject.Forms.Form1
+                                 AddHandler window.WV2.NavigationCompleted, Sub() loaded.Set()
+                                 Application.Run(window)
+                             End Sub) With {.IsBackground = True}
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.Start()
+        Assert.True(loaded.Wait(60000), "the page did not load")
+        AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() window.Invoke(Sub() window.Close())
+        Return window
+    End Function
+
+    Friend Function OnUi(Of T)(work As Func(Of T)) As T
+        Return CType(Window.Invoke(work), T)
+    End Function
+
+    Friend Sub OnUi(work As Action)
+        Window.Invoke(work)
+    End Sub
+
+    ''' <summary>The value of a script in the page, as JSON text.</summary>
+    Friend Function InPage(script As String) As String
+        Return OnUi(Function() Window.WV2.ExecuteScriptAsync(script)).Result
+    End Function
+
+    Friend Function Output() As String
+        Return OnUi(Function() Window.TextBoxOutput.Text)
+    End Function
+
+    Friend Sub ClearOutput()
+        OnUi(Sub() Window.TextBoxOutput.Clear())
+    End Sub
+
+    ''' <summary>Waits up to 20 seconds for the condition, letting the UI thread run meanwhile.</summary>
+    Friend Sub WaitFor(condition As Func(Of Boolean), what As String)
+        Dim clock = Diagnostics.Stopwatch.StartNew()
+        Do Until condition()
+            Assert.True(clock.ElapsedMilliseconds < 20000, "timed out waiting for " & what)
+            Thread.Sleep(50)
+        Loop
+    End Sub
+
+End Module
