@@ -6,6 +6,8 @@
 ''' </summary>
 Friend Module Program
 
+    ''' <summary>What the page held right after the start.</summary>
+    Friend StartToolboxItems, StartWorkspace As String
     Private ReadOnly Started As Lazy(Of Form1) = New Lazy(Of Form1)(AddressOf StartWindow)
 
     Friend ReadOnly Property Window As Form1
@@ -19,7 +21,12 @@ Friend Module Program
         Dim loaded As New ManualResetEventSlim
         Dim ui As New Thread(Sub()
                                  window = TalmeRa.My.MyProject.Forms.Form1
-                                 AddHandler window.WV2.NavigationCompleted, Sub() loaded.Set()
+                                 AddHandler window.WV2.NavigationCompleted,
+                                     Sub()
+                                         StartToolboxItems = window.WV2.ExecuteScriptAsync("Blockly.getMainWorkspace().getToolbox().getToolboxItems().length").Result
+                                         StartWorkspace = window.WV2.ExecuteScriptAsync("getWorkspaceAsText()").Result
+                                         loaded.Set()
+                                     End Sub
                                  Application.Run(window)
                              End Sub) With {.IsBackground = True}
         ui.SetApartmentState(ApartmentState.STA)
@@ -48,6 +55,36 @@ Friend Module Program
 
     Friend Sub ClearOutput()
         OnUi(Sub() Window.TextBoxOutput.Clear())
+    End Sub
+
+    ''' <summary>Writes the blocks to a program file and opens it as the Open button does.</summary>
+    Friend Function OpenProgram(blocks As String) As String
+        Dim file = IO.Path.GetTempFileName()
+        IO.File.WriteAllText(file, "<xml xmlns=""https://developers.google.com/blockly/xml"">" & blocks & "</xml>")
+        OpenFile(file)
+        Return file
+    End Function
+
+    ''' <summary>Opens the program file as the Open button does, then gives the page's last replies to reads
+    ''' of the workspace time to land, as a user's pause does, before the next read is asked for.</summary>
+    Friend Sub OpenFile(file As String)
+        OnUi(Sub() Window.OpenProgramFile(file))
+        Thread.Sleep(200)
+    End Sub
+
+    ''' <summary>Print blocks, one after the other.</summary>
+    Friend Function Prints(ParamArray texts As String()) As String
+        Return texts.Reverse().Aggregate("", Function(after, text) "<block type=""text_print""><value name=""TEXT""><block type=""text""><field name=""TEXT"">" &
+            text & "</field></block></value>" & If(after = "", "", "<next>" & after & "</next>") & "</block>")
+    End Function
+
+    Friend Function FunctionBlock(name As String, body As String) As String
+        Return "<block type=""procedures_defnoreturn"" y=""200""><field name=""NAME"">" & name & "</field><statement name=""STACK"">" & body & "</statement></block>"
+    End Function
+
+    Friend Sub RunToEnd()
+        OnUi(Sub() Window.ButtonRun.PerformClick())
+        WaitFor(Function() Not OnUi(Function() Running), "the run to end")
     End Sub
 
     ''' <summary>Waits up to 20 seconds for the condition, letting the UI thread run meanwhile.</summary>

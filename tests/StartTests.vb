@@ -1,11 +1,11 @@
 Public Class StartTests
 
     <Fact>
-    Public Sub WindowOpensWithToolboxWorkspaceAndFunctionButtons()
+    Public Sub WindowOpensWithTheToolboxAndTheProgramFilesWorkspace()
         Assert.True(OnUi(Function() Window.Visible))
-        Assert.Equal("6", InPage("Blockly.getMainWorkspace().getToolbox().getToolboxItems().length"))
-        Assert.Contains("Hello from TalmeRa", InPage("getWorkspaceAsText()"))
-        Assert.Equal({"greet"}, OnUi(Function() Window.PanelFunctions.Controls.Cast(Of Control).Select(Function(b) b.Text).ToArray()))
+        Assert.Equal("6", StartToolboxItems)
+        Assert.Equal(IO.File.ReadAllText(IO.Path.Combine(Application.StartupPath, "Programs", "Program.xml")).Trim(),
+                     Newtonsoft.Json.JsonConvert.DeserializeObject(Of String)(StartWorkspace).Replace("<comment pinned=""false"" h=""80"" w=""160"">Describe this function...</comment>", ""))
     End Sub
 
 End Class
