@@ -39,13 +39,11 @@ Module Module_Main
             Dim member = CommandModules.Select(Function(m) m.GetMethod(name, BindingFlags.Static Or BindingFlags.NonPublic)).First(Function(m) m IsNot Nothing)
             Dim parameters = member.GetParameters()
             ' Two arguments: the rest of the line split at its last space.
-            Dim args As Object() = If(parameters.Length = 0, {}, If(parameters.Length = 1, {rest},
+            Dim args As String() = If(parameters.Length = 0, {}, If(parameters.Length = 1, {rest},
                                    {rest.Substring(0, Math.Max(0, rest.LastIndexOf(" "))), rest.Substring(rest.LastIndexOf(" ") + 1)}))
             Try
-                For i = 0 To args.Length - 1
-                    args(i) = Convert.ChangeType(args(i), parameters(i).ParameterType, Globalization.CultureInfo.InvariantCulture)
-                Next
-                Dim value = member.Invoke(Nothing, args)
+                Dim values = args.Select(Function(a, i) Convert.ChangeType(a, parameters(i).ParameterType, Globalization.CultureInfo.InvariantCulture)).ToArray()
+                Dim value = member.Invoke(Nothing, values)
                 If TypeOf value Is String() Then value = String.Join(vbCrLf, DirectCast(value, String()))
                 If value IsNot Nothing AndAlso value.ToString() <> "" Then AddTextToOutputBox(value.ToString())
             Catch ex As Exception

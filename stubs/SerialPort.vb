@@ -58,7 +58,7 @@ Public Class SerialPort
         Dim fd = open(PortName, O_RDWR Or O_NOCTTY Or O_NONBLOCK)
         If fd < 0 Then Throw New IO.IOException("Cannot open " & PortName & " (errno " & Marshal.GetLastWin32Error() & ")")
         Handle = fd
-        Process.Start("stty", "-F " & PortName & " " & BaudRate & " raw -echo").WaitForExit()
+        Process.Start(New ProcessStartInfo("stty", "-F " & PortName & " " & BaudRate & " raw -echo") With {.UseShellExecute = False}).WaitForExit()
         Reader = New Thread(AddressOf ReadDevice) With {.IsBackground = True}
         Reader.Start()
     End Sub
