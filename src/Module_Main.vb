@@ -3,7 +3,7 @@ Imports System.Reflection
 Module Module_Main
 
     ''' <summary>The program file: its text is the workspace XML.</summary>
-    Friend ProgramFile_PathAndName As String = Application.StartupPath & "\Programs\Program.xml"
+    Friend ProgramFile_PathAndName As String = PlatformAdjustedFileName(Application.StartupPath & "\Programs\Program.xml", "")
     Friend Running As Boolean
     Friend RunningStartTime As Date
 

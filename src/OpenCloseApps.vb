@@ -38,7 +38,7 @@ Module OpenCloseApps
     End Sub
 
     ''' <summary>
-    ''' Adds every Pribevel_*.exe under Apps and its subfolders, as lower-case full paths. If the
+    ''' Adds every Pribevel_*.exe under Apps and its subfolders, as full paths. If the
     ''' Apps folder is missing, the list is left unchanged.
     ''' </summary>
     Private Sub FindThereminicApps()
@@ -51,12 +51,12 @@ Module OpenCloseApps
             ' Copies inside debug-host, source or obj folders are skipped, so only the deployed
             ' copy of each app is listed.
             If fname.Contains("vshost") Then Continue For
-            If fname.Contains("\sources\") Then Continue For
-            If fname.Contains("\obj\") Then Continue For
+            If PlatformAdjustedFileName(fname, "\").Contains("\sources\") Then Continue For
+            If PlatformAdjustedFileName(fname, "\").Contains("\obj\") Then Continue For
             ' The running program is skipped so it never starts or closes itself.
             If fname.ToLower = Application.ExecutablePath.ToLower Then Continue For
-            If OpenedProcessesList.ContainsKey(fname) Then Continue For
-            OpenedProcessesList.Add(fname, 0)
+            If OpenedProcessesList.ContainsKey(FoundFiles(n)) Then Continue For
+            OpenedProcessesList.Add(FoundFiles(n), 0)
         Next
     End Sub
 
@@ -82,8 +82,8 @@ Module OpenCloseApps
                 Return CType(FoundFiles(n), String)
             Else
                 If fname.Contains("vshost") Then Continue For
-                If fname.Contains("\sources\") Then Continue For
-                If fname.Contains("\obj\") Then Continue For
+                If PlatformAdjustedFileName(fname, "\").Contains("\sources\") Then Continue For
+                If PlatformAdjustedFileName(fname, "\").Contains("\obj\") Then Continue For
                 Return CType(FoundFiles(n), String)
             End If
         Next
@@ -103,7 +103,7 @@ Module OpenCloseApps
             filename = Application.StartupPath & "\" & filename
         End If
         filename = Path.GetFullPath(filename)
-        filename = filename.Replace("/", "\")
+        filename = PlatformAdjustedFileName(filename, "")
         Return filename
     End Function
 
@@ -364,7 +364,7 @@ Module OpenCloseApps
 
             Else
                 If My.Computer.FileSystem.DirectoryExists(fname) Then
-                    Diagnostics.Process.Start(fname)
+                    Diagnostics.Process.Start(PlatformAdjustedFileName(fname, ""))
                     Form1.Activate()
 
 
@@ -372,7 +372,7 @@ Module OpenCloseApps
                     ' Quotes are dropped because the name may arrive quoted.
                     fname = Application.StartupPath & "\" & filename.Replace("""", "")
                     If My.Computer.FileSystem.DirectoryExists(fname) Then
-                        Diagnostics.Process.Start(fname)
+                        Diagnostics.Process.Start(PlatformAdjustedFileName(fname, ""))
                         Form1.Activate()
 
                     Else
@@ -385,13 +385,13 @@ Module OpenCloseApps
                             fname = Path.GetDirectoryName(ProgramFile_PathAndName) & "\" & filename
                         End If
                         If My.Computer.FileSystem.FileExists(fname) Then
-                            System.Diagnostics.Process.Start(fname)
+                            System.Diagnostics.Process.Start(PlatformAdjustedFileName(fname, ""))
                             Form1.Activate()
 
                         Else
                             fname = Application.StartupPath & "\" & filename.Replace("""", "")
                             If My.Computer.FileSystem.DirectoryExists(fname) Then
-                                Diagnostics.Process.Start(fname)
+                                Diagnostics.Process.Start(PlatformAdjustedFileName(fname, ""))
                                 Form1.Activate()
                             End If
                         End If

@@ -1,0 +1,118 @@
+''' <summary>
+''' Jobs 12 and 13: the commands for other programs, as a block program's print lines, with test apps
+''' that are copies of a small native program, in the Apps folder beside the program.
+''' </summary>
+Public Class AppsTests
+    Implements IDisposable
+
+    Private ReadOnly Apps As String = IO.Path.Combine(Application.StartupPath, "Apps")
+    Private ReadOnly Media As String = IO.Path.Combine(Application.StartupPath, "Media")
+    Private ReadOnly Files As String = IO.Path.Combine(Application.StartupPath, "Files")
+
+    Public Sub New()
+        For Each app In {"Pribevel_A.exe", "Sub/Pribevel_B.exe", "obj/Pribevel_C.exe", "sources/Pribevel_D.exe", "Pribevel_E.vshost.exe"}
+            Dim file = IO.Path.Combine(Apps, app)
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(file))
+            Dim cc = Process.Start(New ProcessStartInfo("cc", "-x c -o " & file & " -") With {.UseShellExecute = False, .RedirectStandardInput = True})
+            cc.StandardInput.Write("#include <unistd.h>" & vbLf & "int main(void) { for (;;) pause(); }" & vbLf)
+            cc.StandardInput.Close()
+            cc.WaitForExit()
+        Next
+        IO.Directory.CreateDirectory(Media)
+        IO.Directory.CreateDirectory(Files)
+        IO.File.WriteAllText(IO.Path.Combine(Files, "notes.txt"), "notes")
+        OnUi(Sub() ClearTheOpenedProcessesList())
+        ClearOutput()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each p In Opened("")
+            p.Kill()
+        Next
+        For Each folder In {Apps, Media, Files}
+            IO.Directory.Delete(folder, True)
+        Next
+    End Sub
+
+    Private Function Command(line As String) As String
+        ClearOutput()
+        OnUi(Sub() DecodeCommands_OUTPUT(line))
+        Return Output().Trim()
+    End Function
+
+    ''' <summary>The running processes whose program is in the Apps folder, and whose command line has this text.</summary>
+    Private Function Opened(text As String) As Process()
+        Return Process.GetProcesses().Where(
+            Function(p)
+                Try
+                    Return IO.File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains(text) AndAlso
+                           (p.MainModule.FileName.StartsWith(Apps) OrElse text <> "")
+                Catch
+                    Return False
+                End Try
+            End Function).ToArray()
+    End Function
+
+    Private Function Names() As String()
+        Return Opened("").Select(Function(p) p.ProcessName).OrderBy(Function(n) n).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub OpenAllStartsEveryAppButBuildCopiesAndCloseAllEndsThem()
+        Command("OpenAllThereminicApps")
+        WaitFor(Function() Names().Length = 2, "two apps")
+        Assert.Equal({"Pribevel_A", "Pribevel_B"}, Names())
+        Assert.Equal("True", Command("ProcessRunning Sub/Pribevel_B.exe"))
+        Command("CloseAllOpenedProcesses")
+        Assert.Empty(Names())
+        Assert.Equal("False", Command("ProcessRunning Pribevel_B.exe"))
+    End Sub
+
+    <Fact>
+    Public Sub OpenAndCloseByNameFindTheAppInTheAppsFolder()
+        Command("OpenAppByFilename Pribevel_B.exe")
+        WaitFor(Function() Names().Length = 1, "the app")
+        Assert.Equal("True", Command("ProcessRunning Pribevel_B.exe"))
+        ' A command line after the name is left out when closing.
+        Command("CloseAppByFilename Pribevel_B.exe --now")
+        Assert.Empty(Names())
+        ' A name found nowhere opens nothing.
+        Assert.Equal("", Command("OpenAppByFilename Pribevel_Z.exe"))
+        Assert.Empty(Names())
+    End Sub
+
+    <Fact>
+    Public Sub StartIfNotRunningStartsOnceAndIsClosedWithTheListStartAlsoIfRunningIsNot()
+        Command("StartProcess_IfNotRunning_AndWait Apps/Pribevel_A.exe False" & vbLf & "StartProcess_IfNotRunning_AndWait Apps/Pribevel_A.exe False")
+        WaitFor(Function() Names().Length = 1, "one app")
+        Command("StartProcess_AlsoIfRunning_AndWait Apps/Pribevel_A.exe False")
+        WaitFor(Function() Names().Length = 2, "a second copy")
+        Command("CloseAllOpenedProcesses")
+        WaitFor(Function() Names().Length = 0, "both to close")
+    End Sub
+
+    <Fact>
+    Public Sub TheOpenedListDecidesWhatCloseAllCloses()
+        Command("StartProcess_AlsoIfRunning_AndWait Apps/Pribevel_A.exe False")
+        WaitFor(Function() Names().Length = 1, "the app")
+        Command("AddProcessToOpenedProcessesList " & IO.Path.Combine(Apps, "Pribevel_A.exe") & vbLf & "ClearTheOpenedProcessesList" & vbLf & "CloseAllOpenedProcesses")
+        Assert.Single(Names())
+        Command("AddProcessToOpenedProcessesList " & IO.Path.Combine(Apps, "Pribevel_A.exe") & vbLf & "CloseAllOpenedProcesses")
+        Assert.Empty(Names())
+    End Sub
+
+    <Fact>
+    Public Sub StartAndWaitReturnOnceTheProgramHasEnded()
+        Dim script = IO.Path.Combine(Apps, "mark.sh")
+        IO.File.WriteAllText(script, "#!/bin/sh" & vbLf & "sleep 1; touch " & script & ".done" & vbLf)
+        Process.Start("chmod", "+x " & script).WaitForExit()
+        Command("ProcessStartAndWait " & script)
+        Assert.True(IO.File.Exists(script & ".done"))
+        Dim notepad = OnUi(Function() Window.BeginInvoke(New Action(Sub() DecodeCommands_OUTPUT("NotepadProcess_StartAndWait " & script))))
+        WaitFor(Function() Opened("mark.sh").Length = 1, "notepad")
+        Assert.False(notepad.IsCompleted)
+        Opened("mark.sh").Single().Kill()
+        WaitFor(Function() notepad.IsCompleted, "notepad's end")
+    End Sub
+
+End Class
