@@ -175,8 +175,10 @@ Module OpenCloseApps
             If MyProcesses(n).Id = System.Diagnostics.Process.GetCurrentProcess.Id Then Continue For
             For Each kvp As KeyValuePair(Of String, Integer) In OpenedProcessesList
                 AppName = Path.GetFileNameWithoutExtension(kvp.Key)
-                If MyProcesses(n).ProcessName.ToLower <> AppName.ToLower Then Continue For
                 Try
+                    ' Inside the Try: an app ended by the first pass may still be listed, and its name
+                    ' can then no longer be read.
+                    If MyProcesses(n).ProcessName.ToLower <> AppName.ToLower Then Continue For
                     If MyProcesses(n).HasExited = False Then
                         If MyProcesses(n).MainModule.FileName.ToLower = kvp.Key.ToLower Then
                             ' The wait is per process, so N stubborn apps can take up to N

@@ -115,4 +115,26 @@ Public Class AppsTests
         WaitFor(Function() notepad.IsCompleted, "notepad's end")
     End Sub
 
+    <Fact>
+    Public Sub ClosingTheWindowStopsTheProgramAndClosesThePortTheSpeechAndTheOpenedApps()
+        Dim port = IO.Path.Combine(Apps, "ttyV0")
+        Dim socat = Process.Start(New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & port & " pty,raw,echo=0") With {.UseShellExecute = False})
+        Try
+            WaitFor(Function() IO.File.Exists(port), "socat's pty")
+            Command("StartProcess_IfNotRunning_AndWait Apps/Pribevel_A.exe False" & vbLf & "COM_Open " & port & " 9600" & vbLf &
+                    "TTS_SpeakText " & String.Concat(Enumerable.Repeat("Still speaking. ", 100)))
+            WaitFor(Function() Names().Length = 1, "the app")
+            ' The user closes the window: its FormClosing is raised as the close button raises it.
+            OnUi(Sub()
+                     ExecutionLoopEnabled = True
+                     GetType(Form).GetMethod("OnFormClosing", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(
+                         Window, {New FormClosingEventArgs(CloseReason.UserClosing, False)})
+                 End Sub)
+            Assert.Equal({"False", "CLOSED", "True"}, {OnUi(Function() ExecutionLoopEnabled).ToString(), Command("COM_GetStatus"), Command("TTS_SynthesizerReady")})
+            Assert.Empty(Names())
+        Finally
+            socat.Kill()
+        End Try
+    End Sub
+
 End Class
