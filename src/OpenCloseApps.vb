@@ -366,7 +366,7 @@ Module OpenCloseApps
 
             Else
                 If My.Computer.FileSystem.DirectoryExists(fname) Then
-                    Diagnostics.Process.Start(PlatformAdjustedFileName(fname, ""))
+                    Diagnostics.Process.Start(fname)
                     Form1.Activate()
 
 
@@ -374,7 +374,7 @@ Module OpenCloseApps
                     ' Quotes are dropped because the name may arrive quoted.
                     fname = Application.StartupPath & "\" & filename.Replace("""", "")
                     If My.Computer.FileSystem.DirectoryExists(fname) Then
-                        Diagnostics.Process.Start(PlatformAdjustedFileName(fname, ""))
+                        Diagnostics.Process.Start(fname)
                         Form1.Activate()
 
                     Else
@@ -393,7 +393,7 @@ Module OpenCloseApps
                         Else
                             fname = Application.StartupPath & "\" & filename.Replace("""", "")
                             If My.Computer.FileSystem.DirectoryExists(fname) Then
-                                Diagnostics.Process.Start(PlatformAdjustedFileName(fname, ""))
+                                Diagnostics.Process.Start(fname)
                                 Form1.Activate()
                             End If
                         End If

@@ -22,7 +22,6 @@ Public Class AppsTests
         IO.Directory.CreateDirectory(Files)
         IO.File.WriteAllText(IO.Path.Combine(Files, "notes.txt"), "notes")
         OnUi(Sub() ClearTheOpenedProcessesList())
-        ClearOutput()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -33,12 +32,6 @@ Public Class AppsTests
             IO.Directory.Delete(folder, True)
         Next
     End Sub
-
-    Private Function Command(line As String) As String
-        ClearOutput()
-        OnUi(Sub() DecodeCommands_OUTPUT(line))
-        Return Output().Trim()
-    End Function
 
     ''' <summary>The running processes whose program is in the Apps folder, and whose command line has this text.</summary>
     Private Function Opened(text As String) As Process()

@@ -12,7 +12,6 @@ Public Class ComTests
         Socat = Process.Start(New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & Port & " pty,raw,echo=0,link=" & Device) With {.UseShellExecute = False})
         WaitFor(Function() IO.File.Exists(Port) AndAlso IO.File.Exists(Device), "socat's pty pair")
         OtherEnd = New IO.FileStream(Device, IO.FileMode.Open, IO.FileAccess.ReadWrite)
-        ClearOutput()
         Command("COM_Open " & Port & " 115200")
     End Sub
 
@@ -20,10 +19,6 @@ Public Class ComTests
         Command("COM_Close")
         Socat.Kill()
         IO.Directory.Delete(Folder, True)
-    End Sub
-
-    Private Sub Command(line As String)
-        OnUi(Sub() DecodeCommands_OUTPUT(line))
     End Sub
 
     ''' <summary>What the device received, read until nothing more comes.</summary>
@@ -46,9 +41,8 @@ Public Class ComTests
 
     <Fact>
     Public Sub OpenAndCloseShowInTheStatus()
-        Command("COM_GetStatus")
-        Command("COM_Close" & vbLf & "COM_GetStatus")
-        Assert.Equal({"OPENED", "CLOSED"}, Output().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries))
+        Assert.Equal("OPENED", Command("COM_GetStatus"))
+        Assert.Equal("CLOSED", Command("COM_Close" & vbLf & "COM_GetStatus"))
     End Sub
 
     <Fact>
@@ -66,26 +60,22 @@ Public Class ComTests
     <Fact>
     Public Sub TheReceivedBufferComesOnlyOnceALineHasEndedWithItsLineEndsRemoved()
         DeviceSends("OK" & vbCrLf & "par")
-        Command("COM_GetReceivedBuffer")
-        Assert.Equal("", Output())
+        Assert.Equal("", Command("COM_GetReceivedBuffer"))
         DeviceSends("t" & vbLf)
-        Command("COM_GetReceivedBuffer")
-        Assert.Equal("OKpart" & vbCrLf, Output())
+        Assert.Equal("OKpart", Command("COM_GetReceivedBuffer"))
     End Sub
 
     <Fact>
     Public Sub ReadingUntilAMarkerAndNBytesWaitsForWhatHasNotCome()
         DeviceSends("ab;cde")
-        Command("COM_GetReceivedUntil #" & vbLf & "COM_GetReceivedUntil ;" & vbLf & "COM_GetReceivedNBytes 4" & vbLf & "COM_GetReceivedNBytes 2")
+        Assert.Equal("ab;" & vbCrLf & "cd", Command("COM_GetReceivedUntil #" & vbLf & "COM_GetReceivedUntil ;" & vbLf & "COM_GetReceivedNBytes 4" & vbLf & "COM_GetReceivedNBytes 2"))
         DeviceSends("f")
-        Command("COM_DiscardInBuffer" & vbLf & "COM_GetReceivedNBytes 1")
-        Assert.Equal({"ab;", "cd"}, Output().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries))
+        Assert.Equal("", Command("COM_DiscardInBuffer" & vbLf & "COM_GetReceivedNBytes 1"))
     End Sub
 
     <Fact>
     Public Sub ControlLinesOfAPtyAreNotThereAndThePortListNeverEmpty()
-        Command("COM_EnableDTR" & vbLf & "COM_EnableRTS" & vbLf & "COM_GetDSR" & vbLf & "COM_GetCTS" & vbLf & "COM_DisableDTR" & vbLf & "COM_DisableRTS" & vbLf & "COM_DiscardOutBuffer" & vbLf & "COM_GetPortNames")
-        Dim lines = Output().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Dim lines = Command("COM_EnableDTR" & vbLf & "COM_EnableRTS" & vbLf & "COM_GetDSR" & vbLf & "COM_GetCTS" & vbLf & "COM_DisableDTR" & vbLf & "COM_DisableRTS" & vbLf & "COM_DiscardOutBuffer" & vbLf & "COM_GetPortNames").Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal({"False", "False"}, lines.Take(2))
         Assert.True(lines.Length > 2)
         Assert.All(lines.Skip(2), Sub(name) Assert.True(name = "No ports" OrElse name.StartsWith("/dev/tty")))

@@ -102,9 +102,9 @@ Public Class EditorTests
     <Fact>
     Public Sub ProgramEndInAStepsTextEndsTheLoopAndOtherTextDoesNot()
         OnUi(Sub() ExecutionLoopEnabled = True)
-        OnUi(Sub() DecodeCommands_OUTPUT("PROGRAM_ENDS" & vbLf & "COM_Nothing 1"))
+        Command("PROGRAM_ENDS" & vbLf & "COM_Nothing 1")
         Assert.True(OnUi(Function() ExecutionLoopEnabled))
-        OnUi(Sub() DecodeCommands_OUTPUT("done" & vbLf & "PROGRAM_END"))
+        Command("done" & vbLf & "PROGRAM_END")
         Assert.False(OnUi(Function() ExecutionLoopEnabled))
     End Sub
 

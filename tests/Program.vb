@@ -53,6 +53,13 @@ Friend Module Program
         Return OnUi(Function() Window.TextBoxOutput.Text)
     End Function
 
+    ''' <summary>Decodes the lines as a step's printed text; returns what that put in the output box.</summary>
+    Friend Function Command(lines As String) As String
+        ClearOutput()
+        OnUi(Sub() DecodeCommands_OUTPUT(lines))
+        Return Output().Trim()
+    End Function
+
     Friend Sub ClearOutput()
         OnUi(Sub() Window.TextBoxOutput.Clear())
     End Sub

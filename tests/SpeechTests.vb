@@ -7,14 +7,7 @@ Public Class SpeechTests
 
     Public Sub New()
         Environment.SetEnvironmentVariable("TALMERA_SPEECH_FOLDER", Folder)
-        ClearOutput()
     End Sub
-
-    Private Function Command(line As String) As String
-        ClearOutput()
-        OnUi(Sub() DecodeCommands_OUTPUT(line))
-        Return Output().Trim()
-    End Function
 
     Private Function Synthesizer() As SpeechSynthesizer
         OnUi(Sub() TTS_Initialize())
