@@ -33,13 +33,12 @@ Public Class AppsTests
         Next
     End Sub
 
-    ''' <summary>The running processes whose program is in the Apps folder, and whose command line has this text.</summary>
+    ''' <summary>The running processes whose command line has this text, or else the path of the Apps folder.</summary>
     Private Function Opened(text As String) As Process()
         Return Process.GetProcesses().Where(
             Function(p)
                 Try
-                    Return IO.File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains(text) AndAlso
-                           (p.MainModule.FileName.StartsWith(Apps) OrElse text <> "")
+                    Return IO.File.ReadAllText("/proc/" & p.Id & "/cmdline").Contains(If(text = "", Apps, text))
                 Catch
                     Return False
                 End Try
@@ -110,7 +109,7 @@ Public Class AppsTests
 
     <Fact>
     Public Sub ClosingTheWindowStopsTheProgramAndClosesThePortTheSpeechAndTheOpenedApps()
-        Dim port = IO.Path.Combine(Apps, "ttyV0")
+        Dim port = IO.Path.Combine(IO.Path.GetTempPath(), "talmera-tty-" & Guid.NewGuid().ToString("N"))
         Dim socat = Process.Start(New ProcessStartInfo("socat", "pty,raw,echo=0,link=" & port & " pty,raw,echo=0") With {.UseShellExecute = False})
         Try
             WaitFor(Function() IO.File.Exists(port), "socat's pty")
