@@ -206,8 +206,10 @@ Module Module_COM
     End Function
 
     Friend Sub COM_DiscardInBuffer()
-        If ComPort.IsOpen Then ComPort.DiscardInBuffer()
-        ReceivedBuffer = ""
+        SyncLock (LockObj)
+            If ComPort.IsOpen Then ComPort.DiscardInBuffer()
+            ReceivedBuffer = ""
+        End SyncLock
     End Sub
 
     Friend Sub COM_DiscardOutBuffer()

@@ -97,6 +97,8 @@ Module Module_SpeechSynthesis
     Friend Sub TTS_Stop()
         TTS_Initialize()
         TTS.SpeakAsyncCancelAll()
+        ' A paused synthesizer stays paused after the cancel, so it is resumed, with nothing left to speak.
+        If TTS.State = Synthesis.SynthesizerState.Paused Then TTS.Resume()
         ' Waits with no timeout until cancellation is finished. The setters rely on this before
         ' changing voice, rate or volume.
         Do

@@ -62,8 +62,7 @@ Module OpenCloseApps
 
     '============================================================= FIND FILE PATH BY FILENAME
     Friend Function FindFilePathByName(ByVal appname As String, ByVal StartingFolder As String) As String
-        ' The search is recursive from StartingFolder, which must exist, otherwise GetFiles
-        ' throws. An empty name returns "".
+        ' The search is recursive from StartingFolder. An empty name returns "".
         If appname = "" Then Return ""
         ' Any folder part is dropped and only the bare file name is searched. For example
         ' "x\Pribevel_A.exe" looks for "Pribevel_A.exe".
@@ -72,6 +71,7 @@ Module OpenCloseApps
 
         Dim MyStringArray() As String = {appname}
         If StartingFolder.EndsWith("\") = False Then StartingFolder &= "\"
+        If My.Computer.FileSystem.DirectoryExists(StartingFolder) = False Then Return appname
         Dim FoundFiles = My.Computer.FileSystem.GetFiles(StartingFolder, FileIO.SearchOption.SearchAllSubDirectories, MyStringArray)
 
         For n = 0 To FoundFiles.Count - 1
@@ -88,8 +88,8 @@ Module OpenCloseApps
             End If
         Next
 
-        ' When nothing is found, the bare name comes back instead of a path, so a later
-        ' File.Exists on it fails unless the current folder holds it.
+        ' When nothing is found, or StartingFolder does not exist, the bare name comes back instead
+        ' of a path, so a later File.Exists on it fails unless the current folder holds it.
         Return appname
     End Function
 
@@ -131,7 +131,10 @@ Module OpenCloseApps
                 If MyProcesses(n).MainModule.FileName.ToLower = FileName.ToLower Then
                     Return True
                 End If
-            Catch : End Try
+            Catch
+            Finally
+                MyProcesses(n).Dispose()
+            End Try
         Next
 
         Return False
@@ -280,9 +283,10 @@ Module OpenCloseApps
     Friend Sub ProcessStartAndWait(ByVal fname As String)
         If My.Computer.FileSystem.FileExists(fname) = False Then Exit Sub
         Dim P As Process = Diagnostics.Process.Start(fname)
+        ' Nothing comes back when a running program takes the file over; there is nothing to wait for.
         Do
             Threading.Thread.Sleep(100)
-        Loop Until P.HasExited
+        Loop Until P Is Nothing OrElse P.HasExited
     End Sub
 
     Friend Sub NotepadProcess_StartAndWait(ByVal fname As String)
@@ -358,7 +362,8 @@ Module OpenCloseApps
             Form1.Activate()
 
         Else
-            If Not FileExists_RemovingCmdLine(filename) Then fname = FindFilePathByName(filename, Application.StartupPath & "\Apps\")
+            ' A program followed by a command line is started without it.
+            If FileExists_RemovingCmdLine(filename) Then fname = filename.Split(" "c)(0).Replace("""", "") Else fname = FindFilePathByName(filename, Application.StartupPath & "\Apps\")
             If Not FileExists_RemovingCmdLine(fname) Then fname = FindFilePathByName(filename, Application.StartupPath & "\Media\")
 
             If File.Exists(fname) Then
@@ -409,19 +414,19 @@ Module OpenCloseApps
     ''' </summary>
     Private Function RemoveProgramsPrefix(ByRef str As String) As String
         str = str.Replace("/", "\")
-        If str.ToLower.StartsWith("programs\") Then str = Replace(str, "programs\", "", 1, -1, CompareMethod.Text)
+        If str.ToLower.StartsWith("programs\") Then str = Replace(str, "programs\", "", 1, 1, CompareMethod.Text)
         Return str
     End Function
 
     Private Function RemoveFilesPrefix(ByRef str As String) As String
         str = str.Replace("/", "\")
-        If str.ToLower.StartsWith("files\") Then str = Replace(str, "files\", "", 1, -1, CompareMethod.Text)
+        If str.ToLower.StartsWith("files\") Then str = Replace(str, "files\", "", 1, 1, CompareMethod.Text)
         Return str
     End Function
 
     Private Function RemoveMediaPrefix(ByRef str As String) As String
         str = str.Replace("/", "\")
-        If str.ToLower.StartsWith("media\") Then str = Replace(str, "media\", "", 1, -1, CompareMethod.Text)
+        If str.ToLower.StartsWith("media\") Then str = Replace(str, "media\", "", 1, 1, CompareMethod.Text)
         Return str
     End Function
 
@@ -464,7 +469,7 @@ Module OpenCloseApps
 
         ' Remove possible version part
         Dim p = FilePathAndCmdLine.IndexOf(".exe")
-        If p > 0 Then SplittedStrings(0) = Left(SplittedStrings(0), p + 4)
+        If p > 0 Then SplittedStrings(0) = Left(FilePathAndCmdLine, p + 4)
         Return My.Computer.FileSystem.FileExists(SplittedStrings(0))
     End Function
 

@@ -125,9 +125,9 @@ Namespace Global.System.Speech.Synthesis
         End Sub
 
         Public Sub SpeakAsyncCancelAll()
+            ' A pause is the synthesizer's, not the text's: it outlasts the cancel, until Resume.
             SyncLock Queue
                 Queue.Clear()
-                IsPaused = False
                 If Speaker IsNot Nothing Then
                     kill(Speaker.Id, SIGCONT)
                     Try

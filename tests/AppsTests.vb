@@ -29,7 +29,7 @@ Public Class AppsTests
             p.Kill()
         Next
         For Each folder In {Apps, Media, Files}
-            IO.Directory.Delete(folder, True)
+            If IO.Directory.Exists(folder) Then IO.Directory.Delete(folder, True)
         Next
     End Sub
 
@@ -68,9 +68,14 @@ Public Class AppsTests
         ' A command line after the name is left out when closing.
         Command("CloseAppByFilename Pribevel_B.exe --now")
         Assert.Empty(Names())
-        ' A name found nowhere opens nothing.
+        ' A program's path followed by a command line opens the program.
+        Command("OpenAppByFilename " & IO.Path.Combine(Apps, "Pribevel_A.exe") & " --now")
+        WaitFor(Function() Names().Length = 1, "the app by its path")
+        ' A name found nowhere opens nothing, with or without a Media folder.
         Assert.Equal("", Command("OpenAppByFilename Pribevel_Z.exe"))
-        Assert.Empty(Names())
+        IO.Directory.Delete(Media)
+        Assert.Equal("", Command("OpenAppByFilename Pribevel_Z.exe"))
+        Assert.Equal({"Pribevel_A"}, Names())
     End Sub
 
     <Fact>

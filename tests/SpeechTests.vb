@@ -51,6 +51,10 @@ Public Class SpeechTests
         Assert.Equal("True", Command("TTS_SynthesizerSpeaking"))
         Command("TTS_Stop")
         Assert.Equal("True", Command("TTS_SynthesizerReady"))
+        ' A setter stops a paused synthesizer too, and leaves it ready.
+        Command("TTS_SpeakText " & String.Concat(Enumerable.Repeat("This sentence is spoken again and again. ", 40)) & vbLf & "TTS_Pause")
+        Assert.True(Tasks.Task.Run(Sub() TTS_SetVolume(80)).Wait(10000), "the setter returns")
+        Assert.Equal("True", Command("TTS_SynthesizerReady"))
     End Sub
 
     <Fact>
