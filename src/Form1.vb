@@ -69,10 +69,7 @@ Public Class Form1
 
     ' ============================================================================= RUN - STOP - STEP
     Private Sub ButtonRun_Click(sender As Object, e As EventArgs) Handles ButtonRun.Click
-        Running = True
-        UpdateStartStopButtons()
-        ExecuteScriptFunction("initInterpreter()")
-        ExecutionLoop()
+        StartRunningToExecuteFunction()
     End Sub
 
     Private Sub ButtonStop_Click(sender As Object, e As EventArgs) Handles ButtonStop.Click

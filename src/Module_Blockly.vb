@@ -200,7 +200,7 @@ Module Module_Blockly
     ' =============================================================================================
     '   RUN THE EXECUTION LOOP IF IS NOT ALREADY RUNNING
     ' =============================================================================================
-    Private Sub StartRunningToExecuteFunction()
+    Friend Sub StartRunningToExecuteFunction()
         ' Guard so a second request does not start a second ExecutionLoop on the same interpreter.
         If Running = False Then
             Running = True
