@@ -52,11 +52,11 @@ Module Module_Blockly
     ' =============================================================================================
     Friend Function GetBlocklyCode() As String
 
-        ' GetBlocklyCode2 is not awaited, so this polls instead. DoEvents lets the WebView2 reply
+        ' ReadBlocklyCode is not awaited, so this polls instead. DoEvents lets the WebView2 reply
         ' run on the UI thread, and each pass asks again. After 100 passes of about 10 ms each it
         ' gives up and returns "".
         For i = 1 To 100        ' 1 second of trying (10 msec x 100)
-            GetBlocklyCode2()
+            ReadBlocklyCode()
             Application.DoEvents()
             Threading.Thread.Sleep(10)
             If BlocklyCode IsNot Nothing AndAlso BlocklyCode <> "" Then
@@ -70,7 +70,7 @@ Module Module_Blockly
     ' =============================================================================================
     '   READ THE CODE FROM BLOCKLY (ASYNC)
     ' =============================================================================================
-    Friend Async Sub GetBlocklyCode2()
+    Friend Async Sub ReadBlocklyCode()
         ' Cleared first so the poller in GetBlocklyCode only returns a reply to a new request, not
         ' text left from the last one.
         BlocklyCode = ""
@@ -104,7 +104,7 @@ Module Module_Blockly
         Module_Blockly.ExecutionLoopEnabled = False
         ' TRY TO READ BLOCKLY WORKSPACE UP TO 1 SECOND
         For i = 1 To 100
-            GetBlocklyWorkspace2()
+            ReadBlocklyWorkspace()
             Application.DoEvents()
             Threading.Thread.Sleep(10)
             ' Only a complete workspace counts: text starting with "<xml xmlns=" and ending with
@@ -123,7 +123,7 @@ Module Module_Blockly
     ' =============================================================================================
     '   READ THE BLOCKLY XML WORKSPACE (ASYNC)
     ' =============================================================================================
-    Private Async Sub GetBlocklyWorkspace2()
+    Private Async Sub ReadBlocklyWorkspace()
         WorkspaceXML = ""
         Dim s As String = Await Form1.WV2.ExecuteScriptAsync("getWorkspaceAsText()")
         s = CStr(JsonConvert.DeserializeObject(s))

@@ -122,22 +122,22 @@ Module Module_SpeechSynthesis
     Friend Function TTS_GetInstalledVoices() As String
         TTS_Initialize()
         Dim id = 1
-        Dim vv = vbCrLf
+        Dim table = vbCrLf
 
-        vv &= "--------------------------------------------------------------" & vbCrLf
-        vv &= " ISO   Culture  Gender   Age     Name                         " & vbCrLf
-        vv &= "--------------------------------------------------------------" & vbCrLf
+        table &= "--------------------------------------------------------------" & vbCrLf
+        table &= " ISO   Culture  Gender   Age     Name                         " & vbCrLf
+        table &= "--------------------------------------------------------------" & vbCrLf
         For Each iv As Synthesis.InstalledVoice In TTS.GetInstalledVoices()
-            vv &= " " & iv.VoiceInfo.Culture.ThreeLetterISOLanguageName.ToUpper.PadRight(6)
-            vv &= iv.VoiceInfo.Culture.ToString.ToUpper.PadRight(9)
-            vv &= iv.VoiceInfo.Gender.ToString.PadRight(9)
-            vv &= iv.VoiceInfo.Age.ToString.PadRight(8)
-            vv &= iv.VoiceInfo.Name & vbCrLf
+            table &= " " & iv.VoiceInfo.Culture.ThreeLetterISOLanguageName.ToUpper.PadRight(6)
+            table &= iv.VoiceInfo.Culture.ToString.ToUpper.PadRight(9)
+            table &= iv.VoiceInfo.Gender.ToString.PadRight(9)
+            table &= iv.VoiceInfo.Age.ToString.PadRight(8)
+            table &= iv.VoiceInfo.Name & vbCrLf
             id += 1
         Next
-        vv &= "--------------------------------------------------------------" & vbCrLf
+        table &= "--------------------------------------------------------------" & vbCrLf
 
-        Return vv
+        Return table
     End Function
 
     Friend Function TTS_GetLanguage() As String

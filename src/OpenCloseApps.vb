@@ -42,10 +42,10 @@ Module OpenCloseApps
     ''' Apps folder is missing, the list is left unchanged.
     ''' </summary>
     Private Sub FindThereminicApps()
-        Dim MyStringArray() As String = {"Pribevel_*.exe"}
+        Dim Wildcards() As String = {"Pribevel_*.exe"}
         Dim FolderName = Application.StartupPath & "\Apps\"
         If My.Computer.FileSystem.DirectoryExists(FolderName) = False Then Exit Sub
-        Dim FoundFiles = My.Computer.FileSystem.GetFiles(FolderName, FileIO.SearchOption.SearchAllSubDirectories, MyStringArray)
+        Dim FoundFiles = My.Computer.FileSystem.GetFiles(FolderName, FileIO.SearchOption.SearchAllSubDirectories, Wildcards)
         For n = 0 To FoundFiles.Count - 1
             Dim fname = FoundFiles(n).ToLower
             ' Copies inside debug-host, source or obj folders are skipped, so only the deployed
@@ -69,10 +69,10 @@ Module OpenCloseApps
         appname = Path.GetFileName(appname)
         If appname = "" Then Return ""
 
-        Dim MyStringArray() As String = {appname}
+        Dim Wildcards() As String = {appname}
         If StartingFolder.EndsWith("\") = False Then StartingFolder &= "\"
         If My.Computer.FileSystem.DirectoryExists(StartingFolder) = False Then Return appname
-        Dim FoundFiles = My.Computer.FileSystem.GetFiles(StartingFolder, FileIO.SearchOption.SearchAllSubDirectories, MyStringArray)
+        Dim FoundFiles = My.Computer.FileSystem.GetFiles(StartingFolder, FileIO.SearchOption.SearchAllSubDirectories, Wildcards)
 
         For n = 0 To FoundFiles.Count - 1
             Dim fname = FoundFiles(n).ToLower
