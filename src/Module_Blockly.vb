@@ -74,10 +74,10 @@ Module Module_Blockly
         ' Cleared first so the poller in GetBlocklyCode only returns a reply to a new request, not
         ' text left from the last one.
         BlocklyCode = ""
-        Dim result As Object = Await Form1.WV2.ExecuteScriptAsync("getBlocklyCode()")
+        Dim result As String = Await Form1.WV2.ExecuteScriptAsync("getBlocklyCode()")
         ' ExecuteScriptAsync returns the script result as JSON, so a JS string comes back quoted
         ' and escaped; deserializing strips that.
-        BlocklyCode = CStr(JsonConvert.DeserializeObject(result.ToString()))
+        BlocklyCode = CStr(JsonConvert.DeserializeObject(result))
     End Sub
 
 
@@ -126,8 +126,7 @@ Module Module_Blockly
     Private Async Sub ReadBlocklyWorkspace()
         WorkspaceXML = ""
         Dim s As String = Await Form1.WV2.ExecuteScriptAsync("getWorkspaceAsText()")
-        s = CStr(JsonConvert.DeserializeObject(s))
-        WorkspaceXML = s
+        WorkspaceXML = CStr(JsonConvert.DeserializeObject(s))
     End Sub
 
 
@@ -170,8 +169,7 @@ Module Module_Blockly
         Identifier = Identifier.Replace(" ", "_")
         Identifier = Identifier.Replace(vbCrLf, "__")   ' REPLACE NEW LINES WITH DOUBLE UNDERSCORE
         Identifier = Identifier.Replace("__", "_")      ' REPLACE DOUBLE UNDERSCORE WITH SINGLE UNDERSCORE
-        Dim s = "Starting function " & Identifier
-        AddTextToOutputBox(s)
+        AddTextToOutputBox("Starting function " & Identifier)
         ' The order differs. With main code present, the interpreter starts first and the function
         ' is queued on it. Without main code, the function is queued before initInterpreter and
         ' the loop start.
@@ -301,11 +299,10 @@ Module Module_Blockly
             i += 1
         End While
         script &= ");"
-        Dim result As Object = Await Form1.WV2.ExecuteScriptAsync(script)
+        Dim result As String = Await Form1.WV2.ExecuteScriptAsync(script)
         ' A JSON null reply becomes Nothing. VB's = and <> treat Nothing as equal to "", so
         ' callers skip it like an empty result.
-        result = CStr(JsonConvert.DeserializeObject(result.ToString()))
-        Return CStr(result)
+        Return CStr(JsonConvert.DeserializeObject(result))
     End Function
 
 

@@ -121,7 +121,6 @@ Module Module_SpeechSynthesis
     ''' </summary>
     Friend Function TTS_GetInstalledVoices() As String
         TTS_Initialize()
-        Dim id = 1
         Dim table = vbCrLf
 
         table &= "--------------------------------------------------------------" & vbCrLf
@@ -133,7 +132,6 @@ Module Module_SpeechSynthesis
             table &= iv.VoiceInfo.Gender.ToString.PadRight(9)
             table &= iv.VoiceInfo.Age.ToString.PadRight(8)
             table &= iv.VoiceInfo.Name & vbCrLf
-            id += 1
         Next
         table &= "--------------------------------------------------------------" & vbCrLf
 

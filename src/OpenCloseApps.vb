@@ -54,7 +54,7 @@ Module OpenCloseApps
             If PlatformAdjustedFileName(fname, "\").Contains("\sources\") Then Continue For
             If PlatformAdjustedFileName(fname, "\").Contains("\obj\") Then Continue For
             ' The running program is skipped so it never starts or closes itself.
-            If fname.ToLower = Application.ExecutablePath.ToLower Then Continue For
+            If fname = Application.ExecutablePath.ToLower Then Continue For
             If OpenedProcessesList.ContainsKey(FoundFiles(n)) Then Continue For
             OpenedProcessesList.Add(FoundFiles(n), 0)
         Next
@@ -79,12 +79,12 @@ Module OpenCloseApps
             ' A non-Pribevel file is returned on its first hit. Pribevel files still skip build
             ' copies.
             If Path.GetFileName(fname).StartsWith("pribevel") = False Then
-                Return CType(FoundFiles(n), String)
+                Return FoundFiles(n)
             Else
                 If fname.Contains("vshost") Then Continue For
                 If PlatformAdjustedFileName(fname, "\").Contains("\sources\") Then Continue For
                 If PlatformAdjustedFileName(fname, "\").Contains("\obj\") Then Continue For
-                Return CType(FoundFiles(n), String)
+                Return FoundFiles(n)
             End If
         Next
 
