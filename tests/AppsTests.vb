@@ -1,5 +1,5 @@
 ''' <summary>
-''' Jobs 12 and 13: the commands for other programs, as a block program's print lines, with test apps
+''' The commands for other programs, as a block program's print lines, with test apps
 ''' that are copies of a small native program, in the Apps folder beside the program.
 ''' </summary>
 Public Class AppsTests

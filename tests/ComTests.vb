@@ -1,4 +1,4 @@
-''' <summary>Job 10: the COM commands, as a block program's print lines, against a socat pty pair.</summary>
+''' <summary>The COM commands, as a block program's print lines, against a socat pty pair.</summary>
 Public Class ComTests
     Implements IDisposable
 

@@ -1,4 +1,4 @@
-''' <summary>Jobs 2 to 9: open, save, show code and workspace, run, stop, step, function buttons, variables.</summary>
+''' <summary>Open, save, show code and workspace, run, stop, step, function buttons, variables.</summary>
 Public Class EditorTests
 
     Private ReadOnly Sample As String = IO.Path.Combine(Application.StartupPath, "Programs", "Program.xml")

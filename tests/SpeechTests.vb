@@ -1,6 +1,6 @@
 Imports System.Speech.Synthesis
 
-''' <summary>Job 11: the TTS commands, as a block program's print lines, through espeak-ng.</summary>
+''' <summary>The TTS commands, as a block program's print lines, through espeak-ng.</summary>
 Public Class SpeechTests
 
     Private ReadOnly Folder As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "talmera-tts-" & Guid.NewGuid().ToString("N"))).FullName
